@@ -49,6 +49,51 @@ Public Class KidnappingScript
     Private NeverCalledPolice As Boolean
     Private screenFont As Font
 
+    ' The start of the script, which the hook creates: settings from Kidnapping.ini beside the script
+    Public Sub New()
+        Ini = New INIFile(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(KidnappingScript).Assembly.Location), "Kidnapping.ini"))
+        DisplayHelp = Ini.GetValue("Settings", "DisplayHelp")
+        CutTheChat = Ini.GetValue("Settings", "CutTheChat")
+        ChancePedScream = Ini.GetValue("Settings", "ChancePedScream")
+        WantedStars = Ini.GetValue("Settings", "WantedStars")
+        DisplayWarningSince = Ini.GetValue("Settings", "DisplayWarningSince")
+        ScreamIfWanted = Ini.GetValue("Settings", "ScreamIfWanted")
+        LovedOneBelief = Ini.GetValue("Settings", "LovedOneBelief")
+        MinRaiseTime = Ini.GetValue("Settings", "MinRaiseTime")
+        MaxRaiseTime = Ini.GetValue("Settings", "MaxRaiseTime")
+        ChanceAmbush = Ini.GetValue("Settings", "ChanceAmbush")
+        MinRansom = Ini.GetValue("Settings", "MinRansom")
+        MaxRansom = Ini.GetValue("Settings", "MaxRansom")
+
+        Rnd = New Random()
+        screenFont = New Font()
+        rect = New System.Drawing.RectangleF(100.0F, 600.0F, 1000.0F, 100.0F)
+        ' The tick's windows are 2.1 s wide, so it runs every 2 s of game time
+        Interval = 2000
+
+        HideOutPoint1 = HideOutBlip(New Vector3(-476.0F, 1749.0F, 9.0F))
+        HideOutPoint2 = HideOutBlip(New Vector3(-1285.7F, -604.2F, 2.4F))
+        HideOutPoint3 = HideOutBlip(New Vector3(1454.0F, -316.5F, 14.4F))
+
+        AddHandler Tick, AddressOf Kidnapping_Tick
+        AddHandler KeyDown, AddressOf WantedScript_KeyDown
+        AddHandler PerFrameDrawing, AddressOf Kidnapping_PerFrameDrawing
+    End Sub
+
+    'A function that makes a hideout's "Hands Up" blip, hidden until a kidnapping
+    Private Function HideOutBlip(ByVal Position As Vector3) As Blip
+        HideOutBlip = Blip.AddBlip(Position)
+        HideOutBlip.Icon = BlipIcon.HandsUp
+        HideOutBlip.Display = CType(0, BlipDisplay)
+    End Function
+
+    'A sub that draws the chat lines on the screen until they expire
+    Private Sub Kidnapping_PerFrameDrawing(ByVal sender As Object, ByVal e As GraphicsEventArgs)
+        If (Game.GameTime < TimeStamp) Then
+            e.Graphics.DrawText(TextToDisplay1 & vbCrLf & TextToDisplay2, rect, screenFont)
+        End If
+    End Sub
+
     'A function that selects a random relationship between the kidnapped and the loved one
     Private Function LovedOneName() As String
         ' Rnd.Next(1, 100) yields 1 to 99: 32 values give "Mom", 34 give "Dad" and 33 give
@@ -447,7 +492,7 @@ Public Class KidnappingScript
             End If
         End If
 
-        If (Not IsKidnapping) Then
+        If (Not IsKidnapping And Exists(ExchangePoint)) Then
             ExchangePoint.Display = CType(0, BlipDisplay)
         End If
 
