@@ -496,7 +496,7 @@ Public Class KidnappingScript
             ExchangePoint.Display = CType(0, BlipDisplay)
         End If
 
-        If (StartConversationStage > 0 And IsKidnapping And Player.WantedLevel = 0 And Exists(KidnapPed) And Exists(Player.Character.CurrentVehicle) AndAlso KidnapPed.isSittingInVehicle() And (Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver) = Player.Character) And KidnapPed.Health > 0 And Player.Character.Health > 0 And Player.CanControlCharacter And Not Native.Function.Call(Of Boolean)("IS_PLAYER_BEING_ARRESTED") And Player.Character.CurrentVehicle.Health > 0 And Player.Character.CurrentVehicle.IsUpright) Then
+        If (StartConversationStage > 0 AndAlso IsKidnapping AndAlso Player.WantedLevel = 0 AndAlso Exists(KidnapPed) AndAlso Exists(Player.Character.CurrentVehicle) AndAlso KidnapPed.isSittingInVehicle() AndAlso (Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver) = Player.Character) AndAlso KidnapPed.Health > 0 AndAlso Player.Character.Health > 0 AndAlso Player.CanControlCharacter AndAlso Not Native.Function.Call(Of Boolean)("IS_PLAYER_BEING_ARRESTED") AndAlso Player.Character.CurrentVehicle.Health > 0 AndAlso Player.Character.CurrentVehicle.IsUpright) Then
 
             If (StartConversationStage = 2) Then
                 If (Rnd.Next(1, 3) = 1) Then
