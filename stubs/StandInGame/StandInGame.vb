@@ -3,7 +3,7 @@
 ' typed commands, one a line, and prints what the player would see.
 Public Module StandInGame
 
-    Public Const Usage As String = "usage: car SEATS | bike | seat TYPE SEAT [required|group|dead] | ped TYPE X Y Z | key N | waypoint X Y Z | drive X Y Z | speed N | leave | walk X Y Z | wanted N | greyed 0|1 | arrested 0|1 | hurt PED | kill PED | wait SECONDS"
+    Public Const Usage As String = "usage: car SEATS | bike | seat TYPE SEAT [required|group|dead] | ped TYPE X Y Z | key N | waypoint X Y Z | drive X Y Z | speed N | leave [PED] | walk X Y Z | wanted N | greyed 0|1 | arrested 0|1 | hurt PED | kill PED | wait SECONDS"
 
     Private Script As Kidnapping.KidnappingScript
     ' The car the player got in last
@@ -78,9 +78,11 @@ Public Module StandInGame
                     You.CurrentVehicle.Speed = N(0)
                     Game.Print("You drive at speed " & N(0))
                 End If
-            Case "leave0"
+            Case "leave0", "leave1"
+                If (N.Count = 1 And Target Is Nothing) Then Return False
+                If (N.Count = 1) Then You = Target
                 You.LeaveVehicle()
-                Game.Print("You are on foot at " & You.Position.ToString())
+                Game.Print(You.ToString() & " is on foot at " & You.Position.ToString())
             Case "walk3"
                 If (You.isSittingInVehicle()) Then
                     Game.Print("Leave the vehicle first")
