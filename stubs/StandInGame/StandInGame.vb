@@ -30,10 +30,11 @@ Public Module StandInGame
     ' Carries out one command; False when the line is not one
     Private Function Play(ByVal Words() As String) As Boolean
         If (Words.Length = 0) Then Return True
+        ' Numbers past a million are no command's
         Dim N As New List(Of Single)
         Dim Number As Single
         For Each Word As String In Words.Skip(1)
-            If (Single.TryParse(Word, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Number)) Then N.Add(Number)
+            If (Single.TryParse(Word, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Number) AndAlso Math.Abs(Number) <= 1000000) Then N.Add(Number)
         Next
         Dim Flag As String = If(Words(0) = "seat" And Words.Length = 4, Words(Words.Length - 1), "")
         If (N.Count + If(Flag = "", 0, 1) <> Words.Length - 1 Or Not {"", "required", "group", "dead"}.Contains(Flag)) Then Return False
