@@ -355,8 +355,9 @@ Public Class KidnappingScript
         If (IsKidnapping And Hours > 0) Then
 
             ' This 2,100 ms window, from 3.7 s to 1.6 s before ExchangeTime, spawns the loved one
-            ' before the hand-over window below opens at ExchangeTime - 600.
-            If (Game.GameTime < (ExchangeTime - 1600) And Game.GameTime > (ExchangeTime - 3700)) Then
+            ' once, before the hand-over window below opens at ExchangeTime - 600.
+            If (Not HasCreatedLovedOnePed And Game.GameTime < (ExchangeTime - 1600) And Game.GameTime > (ExchangeTime - 3700)) Then
+                HasCreatedLovedOnePed = True
 
                 ' The loved one uses the captive's model and carries the ransom as Money.
                 LovedOnePed = World.CreatePed(KidnapPed.Model, ExchangePoint.Position)
@@ -681,6 +682,7 @@ Public Class KidnappingScript
                             KidnapPed.isRequiredForMission = True
                             KidnapPed.Task.AlwaysKeepTask = True
                             LovedOneIsDead = False
+                            HasCreatedLovedOnePed = False
                             ExchangeIsCompleted = False
                             IsExchangeBeingMade = False
                             KidnappedIsInHideOut = False
