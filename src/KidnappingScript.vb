@@ -309,7 +309,7 @@ Public Class KidnappingScript
                         If (Player.Character.CurrentVehicle.Model.isCar) Then
 
                             If (Not HasToLeaveHideOutArea) Then
-                                If (Player.Character.CurrentVehicle.GetFreePassengerSeat() = -3 Or Player.Character.CurrentVehicle.GetFreePassengerSeat() = VehicleSeat.RightFront) Then
+                                If (Player.Character.CurrentVehicle.GetFreePassengerSeat() <> -3) Then
                                     ' The 50-unit test limits retrieval to the hideout where the
                                     ' captive was left.
                                     If (KidnapPed.Position.DistanceTo(Player.Character.Position) <= 50) Then
@@ -317,9 +317,8 @@ Public Class KidnappingScript
                                         Player.CanControlCharacter = False
                                         Wait(2000)
                                         KidnapPed.Visible = True
-                                        ' Seats the captive in whatever seat GetFreePassengerSeat
-                                        ' reports, which the test above limits to -3 or
-                                        ' RightFront.
+                                        ' Seats the captive in the free seat that
+                                        ' GetFreePassengerSeat reports.
                                         KidnapPed.WarpIntoVehicle(Player.Character.CurrentVehicle, Player.Character.CurrentVehicle.GetFreePassengerSeat())
                                         Game.FadeScreenIn(2000)
                                         Player.CanControlCharacter = True

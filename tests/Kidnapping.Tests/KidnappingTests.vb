@@ -83,7 +83,7 @@ Public Class KidnappingTests
 
     <Fact>
     Public Sub HideoutRefusals()
-        Dim Output As String = Play("", "car 3|seat 0 0|waypoint 100 200 0|key 23|wait 64|wanted 1|" & Hideout1 & "|wait 2|greyed 1|speed 5|wait 2|speed 0|wait 2|drive 0 0 0|wait 2|drive 1454 -316.5 14.4|wait 2|seat 0 0|drive 0 0 0|wait 2|" & Hideout1 & "|wait 2|bike|drive 0 0 0|wait 2|" & Hideout1 & "|wait 2")
+        Dim Output As String = Play("", "car 3|seat 0 0|waypoint 100 200 0|key 23|wait 64|wanted 1|" & Hideout1 & "|wait 2|greyed 1|speed 5|wait 2|speed 0|wait 2|drive 0 0 0|wait 2|drive 1454 -316.5 14.4|wait 2|seat 0 0|seat 0 1|seat 0 2|drive 0 0 0|wait 2|" & Hideout1 & "|wait 2|bike|drive 0 0 0|wait 2|" & Hideout1 & "|wait 2")
         InOrder(Output, "Lose your wanted level...", "Kidnapped is locked in", "Kidnapped is not in this hideout!", "Your car has no free seats!", "You need a car to put the kidnapped in")
     End Sub
 
