@@ -203,7 +203,7 @@ Public Class KidnappingScript
 
 
         If (IsKidnapping And Exists(KidnapPed)) Then
-            If (KidnapPed.Health < 0) Then
+            If (KidnapPed.Health <= 0) Then
                 Game.DisplayText("Kidnapped is dead! Deal is off!")
                 KidnapPed.isRequiredForMission = False
                 IsKidnapping = False
