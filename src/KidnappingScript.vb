@@ -215,8 +215,7 @@ Public Class KidnappingScript
             End If
         End If
 
-        ' Once nothing is pending, the captive is handed back to the game and flees. This runs on
-        ' every tick while the ped exists.
+        ' Once nothing is pending, the captive is handed back to the game and flees, once.
         If (Exists(KidnapPed) And Not IsKidnapping And Not IsExchangeBeingMade And Not ExchangeIsCompleted) Then
             If (KidnapPed.Health > 0) Then
 
@@ -225,6 +224,7 @@ Public Class KidnappingScript
                 KidnapPed.Task.FleeFromChar(Player.Character)
                 KidnapPed.isRequiredForMission = False
                 KidnapPed.NoLongerNeeded()
+                KidnapPed = Nothing
 
             End If
         End If
