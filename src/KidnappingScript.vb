@@ -640,6 +640,8 @@ Public Class KidnappingScript
                     If (v.Model.isCar) Then
 
                         ReturnStatement = CheckPed()
+                        ' A refused passenger is not the captive
+                        If (ReturnStatement <> 0 And ReturnStatement <> 4) Then KidnapPed = Nothing
 
                         If (ReturnStatement = 0) Then
                             Game.DisplayText("There's nobody in the car to kidnap!")

@@ -41,9 +41,10 @@ Public Class KidnappingTests
 
     <Fact>
     Public Sub KidnapKeyStartsAKidnappingOrSaysWhyNot()
-        Dim Output As String = Play("", "wait 2|key 23|car 1|key 23|seat 20 0|key 23|car 1|seat 19 0|key 23|car 1|seat 2 0|key 23|car 1|seat 0 0 required|key 23|car 1|seat 5 0|key 23|car 3|seat 0 0|seat 0 2|key 23|car 3|seat 1 1|key 23|key 23")
+        Dim Output As String = Play("", "wait 2|key 23|car 1|key 23|seat 20 0|key 23|car 1|seat 19 0|key 23|car 1|seat 2 0|key 23|car 1|seat 0 0 required|key 23|wait 2|car 1|seat 5 0|key 23|car 3|seat 0 0|seat 0 2|key 23|car 3|seat 1 1|key 23|key 23")
         Dim Texts = Output.Split(vbLf).Where(Function(Line) Line.Contains("text: ")).Select(Function(Line) Line.Substring(Line.IndexOf("text: ") + 6).Trim())
         Assert.Equal({"There's nobody in the car to kidnap!", "Prostitutes have nobody!", "Bums have nobody!", "You can't kidnap a cop!", "You can't kidnap a friend!", "You don't want to kidnap a gang member!", "There' more than one person in the car! Can't kidnap!", "You started a kidnapping! Doors are locked!", "You are already kidnapping a person!"}, Texts)
+        Assert.DoesNotContain("flees", Output)
     End Sub
 
     <Fact>
