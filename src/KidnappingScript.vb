@@ -76,7 +76,7 @@ Public Class KidnappingScript
         HideOutPoint3 = HideOutBlip(New Vector3(1454.0F, -316.5F, 14.4F))
 
         AddHandler Tick, AddressOf Kidnapping_Tick
-        AddHandler KeyDown, AddressOf WantedScript_KeyDown
+        AddHandler KeyDown, AddressOf Kidnapping_KeyDown
         AddHandler PerFrameDrawing, AddressOf Kidnapping_PerFrameDrawing
     End Sub
 
@@ -629,7 +629,7 @@ Public Class KidnappingScript
     End Sub
 
     'A key press event for the script
-    Private Sub WantedScript_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
+    Private Sub Kidnapping_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
         ' Starts a kidnapping only for a living driver with no wanted level in a car. The outcome
         ' comes from the CheckPed code.
         Dim ReturnStatement As Integer
