@@ -149,7 +149,7 @@ Public Class KidnappingScript
     Private Sub Kidnapping_Tick(ByVal sender As Object, ByVal e As EventArgs)
         ' Called every tick. The blocks run in order and later ones see flags changed by earlier
         ' ones in the same tick.
-        Dim passenger As Ped, passengers As Ped()
+        Dim NearbyPed As Ped, NearbyPeds As Ped()
 
         ' Check if is still alive
         If (KidnapPed = Nothing) Then
@@ -233,12 +233,12 @@ Public Class KidnappingScript
         'A cop nearby? The kidnapped may scream for help
         If (IsKidnapping And StartConversationStage = 0 And Exists(KidnapPed)) Then
 
-            passengers = World.GetPeds(KidnapPed.Position, 16)
+            NearbyPeds = World.GetPeds(KidnapPed.Position, 16)
 
-            For Each passenger In passengers
+            For Each NearbyPed In NearbyPeds
 
                 ' This is the same PedType value that CheckPed rejects with code 3.
-                If (Exists(passenger) And passenger.PedType = CType(2, PedType)) Then
+                If (Exists(NearbyPed) And NearbyPed.PedType = CType(2, PedType)) Then
 
                     ' NeverCalledPolice limits this to one scream per kidnapping. The chance is
                     ' per matching ped per tick. ChancePedScream 30 gives 30 / 3 = 10, so draws 1
