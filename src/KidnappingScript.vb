@@ -632,47 +632,47 @@ Public Class KidnappingScript
     Private Sub Kidnapping_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
         ' Starts a kidnapping only for a living driver with no wanted level in a car. The outcome
         ' comes from the CheckPed code.
-        Dim ReturnStatement As Integer
+        Dim CheckPedCode As Integer
         If (Game.IsGameKeyPressed(CType(23, GameKey)) And Player.Character.isSittingInVehicle()) Then
             If Not IsKidnapping Then
                 If (Player.Character.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver) = Player.Character And Player.Character.Health > 0 And Player.WantedLevel = 0) Then
                     v = Player.Character.CurrentVehicle
                     If (v.Model.isCar) Then
 
-                        ReturnStatement = CheckPed()
+                        CheckPedCode = CheckPed()
                         ' A refused passenger is not the captive
-                        If (ReturnStatement <> 0 And ReturnStatement <> 4) Then KidnapPed = Nothing
+                        If (CheckPedCode <> 0 And CheckPedCode <> 4) Then KidnapPed = Nothing
 
-                        If (ReturnStatement = 0) Then
+                        If (CheckPedCode = 0) Then
                             Game.DisplayText("There's nobody in the car to kidnap!")
                         End If
 
-                        If (ReturnStatement = 1) Then
+                        If (CheckPedCode = 1) Then
                             Game.DisplayText("Prostitutes have nobody!")
                         End If
 
-                        If (ReturnStatement = 2) Then
+                        If (CheckPedCode = 2) Then
                             Game.DisplayText("Bums have nobody!")
                         End If
 
-                        If (ReturnStatement = 3) Then
+                        If (CheckPedCode = 3) Then
                             Game.DisplayText("You can't kidnap a cop!")
                         End If
 
-                        If (ReturnStatement = 5) Then
+                        If (CheckPedCode = 5) Then
                             Game.DisplayText("You can't kidnap a friend!")
                         End If
 
-                        If (ReturnStatement = 6) Then
+                        If (CheckPedCode = 6) Then
                             Game.DisplayText("You don't want to kidnap a gang member!")
                         End If
 
-                        If (ReturnStatement = 7) Then
+                        If (CheckPedCode = 7) Then
                             Game.DisplayText("There' more than one person in the car! Can't kidnap!")
                         End If
 
 
-                        If (ReturnStatement = 4) Then
+                        If (CheckPedCode = 4) Then
                             ' Resets the per-kidnapping state. Hours 0 keeps the exchange block
                             ' idle until stage 21 schedules it.
                             IsKidnapping = True
