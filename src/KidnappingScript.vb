@@ -159,9 +159,8 @@ Public Class KidnappingScript
         If (Exists(KidnapPed) And Not IsExchangeBeingMade) Then
             If (Exists(KidnapPed.CurrentVehicle)) Then
 
-                ' Seat -1 is tested as the driver seat. Anyone but the player driving the
-                ' captive's vehicle ends the kidnapping.
-                If (KidnapPed.CurrentVehicle.GetPedOnSeat(-1) <> Nothing And KidnapPed.CurrentVehicle.GetPedOnSeat(-1) <> Player.Character) Then
+                ' Anyone but the player driving the captive's vehicle ends the kidnapping.
+                If (KidnapPed.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver) <> Nothing And KidnapPed.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver) <> Player.Character) Then
                     IsKidnapping = False
                 End If
 
