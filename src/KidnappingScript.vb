@@ -404,9 +404,9 @@ Public Class KidnappingScript
                     ' at 3, 2 and 1 hours before.
                     If (Game.GameTime < (ExchangeTime - (DisplayWarningSince - i) * 60 * 1000) + 1100 And Game.GameTime > (ExchangeTime - (DisplayWarningSince - i) * 60 * 1000) - 1000) Then
                         If ((DisplayWarningSince - i) > 1) Then
-                            Game.DisplayText(CType((DisplayWarningSince - i), String) & " hours left to exchange kidnapped. Exchange point is indicated by the $ mark.", 5000)
+                            Game.DisplayText((DisplayWarningSince - i) & " hours left to exchange kidnapped. Exchange point is indicated by the $ mark.", 5000)
                         Else
-                            Game.DisplayText(CType((DisplayWarningSince - i), String) & " hour left to exchange kidnapped. Exchange point is indicated by the $ mark.", 5000)
+                            Game.DisplayText((DisplayWarningSince - i) & " hour left to exchange kidnapped. Exchange point is indicated by the $ mark.", 5000)
                         End If
 
                     End If
@@ -417,9 +417,9 @@ Public Class KidnappingScript
                     ' ExchangeTime, 2 at +60,000 ms and 1 at +120,000 ms.
                     If (Game.GameTime < (ExchangeTime + (LovedOneBelief - j) * 60 * 1000) + 1100 And Game.GameTime > (ExchangeTime + (LovedOneBelief - j) * 60 * 1000) - 1000) Then
                         If (j > 1) Then
-                            Game.DisplayText("Exchange appointment is on! Go to the $ mark on the map with the kidnapped! You have " & CType((j), String) & " hours left!", 5000)
+                            Game.DisplayText("Exchange appointment is on! Go to the $ mark on the map with the kidnapped! You have " & j & " hours left!", 5000)
                         Else
-                            Game.DisplayText("Exchange appointment is on! Go to the $ mark on the map with the kidnapped! You have " & CType((j), String) & " hour left!", 5000)
+                            Game.DisplayText("Exchange appointment is on! Go to the $ mark on the map with the kidnapped! You have " & j & " hour left!", 5000)
                         End If
                     End If
                 Next
@@ -555,7 +555,7 @@ Public Class KidnappingScript
                 ' The upper bound is exclusive, so adding 1 makes MaxRansom reachable. The value
                 ' is in thousands: 25 shows "$25,000.00" and becomes 25000 below.
                 Ransom = Rnd.Next(MinRansom, MaxRansom + 1)
-                DisplayConversation("I was told that they can raise as much as $" & CType(Ransom, String) & ",000.00.", " Please tell me that's sufficient!", 4000, System.Drawing.Color.SteelBlue)
+                DisplayConversation("I was told that they can raise as much as $" & Ransom & ",000.00.", " Please tell me that's sufficient!", 4000, System.Drawing.Color.SteelBlue)
                 Ransom = Ransom * 1000
                 If (CutTheChat = 1) Then
                     StartConversationStage = 19
@@ -568,12 +568,12 @@ Public Class KidnappingScript
                 ' Rounds the draw to a multiple of MinRaiseTime, which must be above zero because
                 ' it is the divisor. Math.Round rounds halves to even: with MinRaiseTime 2 and a
                 ' draw of 5, 5 / 2 = 2.5 rounds to 2, so Hours is 4, not 6.
-                Hours = CType(Math.Round(CType(Hours / MinRaiseTime, Double)) * MinRaiseTime, Integer)
+                Hours = CType(Math.Round(Hours / MinRaiseTime) * MinRaiseTime, Integer)
                 ' Each "hour" here is 60,000 ms of GameTime, so 4 hours puts ExchangeTime 240,000
                 ' ms ahead. Once Hours is above zero, the exchange block further down starts
                 ' running.
                 ExchangeTime = Game.GameTime + (60 * Hours * 1000)
-                DisplayConversation("They need at least " & CType(Hours, String) & " hours...", "Please tell me everything is gonna be alright!", 4000, System.Drawing.Color.SteelBlue)
+                DisplayConversation("They need at least " & Hours & " hours...", "Please tell me everything is gonna be alright!", 4000, System.Drawing.Color.SteelBlue)
                 If (CutTheChat = 1) Then
                     StartConversationStage = 25
                 End If
