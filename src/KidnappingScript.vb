@@ -505,8 +505,8 @@ Public Class KidnappingScript
                 End If
                 ' Because of the increment at the end, setting 5 here lands on 6. With CutTheChat
                 ' on, the chat jumps straight to the waypoint request. The later shortcuts work
-                ' the same way: 11 lands on 12, 19 on 20 and 25 on 26. Any line sitting on those
-                ' landing stages is skipped.
+                ' the same way: 11 lands on 12, 19 on 20 and 25 on 26. The lines on the stages
+                ' jumped over are skipped.
                 If (CutTheChat = 1) Then
                     StartConversationStage = 5
                 End If
